@@ -644,9 +644,9 @@ Public Class CtrlPayGrpItemData
             Dim objODList1Name As Label
             Dim objDList2 As DataList
 
-            ' Earlier entries for the record are deleted first, so saving replaces them instead of
-            ' appending.
-            UpdateDeleteData(parTrans)
+            ' Earlier entries for the record are deleted first, in the same transaction, so saving
+            ' replaces them instead of appending and a failing save keeps them.
+            UpdateDeleteData(vTrans)
 
             With GridView1
                 For index = 0 To .Rows.Count - 1
