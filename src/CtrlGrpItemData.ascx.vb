@@ -494,10 +494,10 @@ Public Class CtrlGrpItemData
     Public Sub DeleteData(Optional ByVal parSqlCm As SqlCommand = Nothing, _
                           Optional ByVal parTrans As SqlTransaction = Nothing)
 
-        Call UpdateDeleteData(parTrans)
-
         ' An empty status makes PreRender reload from the database instead of the page.
-        strCtrlWorkStatus = ""
+        If UpdateDeleteData(parTrans) = "Y" Then
+            strCtrlWorkStatus = ""
+        End If
     End Sub
 
     Public Sub SaveData(Optional ByVal parSqlCm As SqlCommand = Nothing, _
@@ -706,16 +706,31 @@ Public Class CtrlGrpItemData
     End Function
 
     Private Function UpdateEditData(Optional ByVal parTrans As SqlTransaction = Nothing) As String
+        Dim MyConn As SqlConnection
+        Dim MyTrans As SqlTransaction = parTrans
+
+        ' With no transaction passed, the delete and the insert share one opened here, so a
+        ' failing insert also rolls the delete back.
+        If parTrans Is Nothing Then
+            MyConn = ToolsFun.MsDbFun.NewConn()
+            MyConn.Open()
+            MyTrans = MyConn.BeginTransaction
+        End If
 
         Try
             ' Edit replaces the saved rows, delete first and then insert, so numbering starts
             ' again at 1.
-            Call UpdateDeleteData(parTrans)
-            Call UpdateAddData(parTrans)
+            Call UpdateDeleteData(MyTrans)
+            Call UpdateAddData(MyTrans)
+
+            If parTrans Is Nothing Then
+                MyTrans.Commit()
+            End If
 
             Return "Y"
         Catch ex As Exception
             If parTrans Is Nothing Then
+                MyTrans.Rollback()
                 ToolsFun.WebMsgFun.Show(ex.Message)
 
                 Return "N"
@@ -724,6 +739,8 @@ Public Class CtrlGrpItemData
             End If
         Finally
             If parTrans Is Nothing Then
+                MyConn.Close()
+                MyConn.Dispose()
             End If
         End Try
     End Function

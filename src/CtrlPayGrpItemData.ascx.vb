@@ -510,9 +510,10 @@ Public Class CtrlPayGrpItemData
     ''' 刪除資料
     ''' </summary>
     Public Sub DeleteData(Optional ByVal parSqlCm As SqlClient.SqlCommand = Nothing, Optional ByVal parTrans As SqlClient.SqlTransaction = Nothing)
-        UpdateDeleteData(parTrans)
         ' Clearing the status makes the next PreRender reload from stored data.
-        strCtrlWorkStatus = ""
+        If UpdateDeleteData(parTrans) = "Y" Then
+            strCtrlWorkStatus = ""
+        End If
     End Sub
 
     ''' <summary>
@@ -757,12 +758,27 @@ Public Class CtrlPayGrpItemData
     ''' 先刪除原有資料再新增
     ''' </summary>
     Private Function UpdateEditData(Optional ByVal parTrans As SqlClient.SqlTransaction = Nothing) As String
+        ' With no caller transaction, the delete and the insert share one opened here, so a failing
+        ' insert also rolls the delete back.
+        Dim vTrans As SqlClient.SqlTransaction = parTrans
+        Dim vConn As SqlClient.SqlConnection
+
+        If parTrans Is Nothing Then
+            vConn = ToolsFun.MsDbFun.NewConn()
+            vConn.Open()
+            vTrans = vConn.BeginTransaction
+        End If
+
         Try
-            UpdateDeleteData(parTrans)
-            UpdateAddData(parTrans)
+            UpdateDeleteData(vTrans)
+            UpdateAddData(vTrans)
+            If parTrans Is Nothing Then
+                vTrans.Commit()
+            End If
             Return "Y"
         Catch ex As Exception
             If parTrans Is Nothing Then
+                vTrans.Rollback()
                 ToolsFun.WebMsgFun.Show(ex.Message)
                 Return "N"
             Else
@@ -770,7 +786,8 @@ Public Class CtrlPayGrpItemData
             End If
         Finally
             If parTrans Is Nothing Then
-
+                vConn.Close()
+                vConn.Dispose()
             End If
         End Try
 

@@ -159,7 +159,7 @@ Public Class JobTests
     End Sub
 
     <Theory, InlineData("G"), InlineData("P")>
-    Public Sub AFailingSaveIsShownAndKeepsAddingAndTheStoredRows(ByVal strCtrl As String)
+    Public Sub AFailingSaveIsShownAndKeepsAddingOrEditingAndTheStoredRows(ByVal strCtrl As String)
         Dim objPage As WebPage = Saved(strCtrl)
         ' G: the record is already stored. P: kind B's rows, numbered from 1 again, meet kind A's.
         objPage.Post(Btn(strCtrl, "Add"), "TxtAtkCode", If(strCtrl = "G", "", "B")).Post(Btn(strCtrl, "Save"))
@@ -168,6 +168,20 @@ Public Class JobTests
         Assert.True(ReloadEnabled(objPage, strCtrl))
         Assert.Contains("_tm", objPage.Section(strCtrl))
         Assert.Equal(5, Rows(strCtrl).Count)
+
+        ' Editing, where the database (a trigger of the stand-in's SQLite) refuses a changed
+        ' detail: the rows deleted before the insert stay too.
+        objPage.Post(Btn(strCtrl, "Cancel"), "TxtAtkCode", "").Post(Btn(strCtrl, "Edit"))
+        objSite.Query("Create Trigger Refuse Before Insert On " & If(strCtrl = "G", "ActMainAtt", "ActPayAtt") & _
+            " When NEW.atdNameHtml Like '%refused%' Begin Select Raise(Abort, 'refused'); End")
+        Try
+            objPage.Post(Btn(strCtrl, "Save"), objPage.Name(strCtrl, 5, 1), "refused")
+        Finally
+            objSite.Query("Drop Trigger Refuse")
+        End Try
+        Assert.Contains("alert(""", objPage.Html)
+        Assert.True(ReloadEnabled(objPage, strCtrl))
+        Assert.Contains("value='8' />", CStr(Rows(strCtrl)(4)("atdNameHtml")))
     End Sub
 
     ''' <summary>
