@@ -395,19 +395,20 @@ Public Class CtrlGrpItemData
 
         ' One pass per "<input " occurrence. Each pass takes the text before the next "<" and then
         ' the tag up to and including "/>". For example, "A<input type='text' />B" gives "A",
-        ' "<input type='text' />", "B".
+        ' "<input type='text' />", "B". The pieces are joined with vbNullChar, which neither typed
+        ' text nor the HTML holds, so a "|" in either stays whole.
         strInputNumber = CountStrings(strText, "<input ")
         If strInputNumber > 0 Then
             For intIndex = 1 To strInputNumber
                 intPosition = -1    '最後一次索引
                 intPosition = strText.IndexOf("<")
                 Try
-                    strTextList = strTextList & Left(strText, intPosition) & "|"
+                    strTextList = strTextList & Left(strText, intPosition) & vbNullChar
                     '剩下文字
                     strText = Right(strText, Len(strText) - intPosition)
 
                     intPosition = strText.IndexOf("/>") + 2
-                    strTextList = strTextList & Left(strText, intPosition) & "|"
+                    strTextList = strTextList & Left(strText, intPosition) & vbNullChar
                     '剩下文字
                     strText = Right(strText, Len(strText) - intPosition)
                 Catch
@@ -418,11 +419,11 @@ Public Class CtrlGrpItemData
         strPre = strTextList & strText
 
         'Remove the last deliminator  
-        If Right(strPre, 1) = "|" Then
+        If Right(strPre, 1) = vbNullChar Then
             strPre = Left(strPre, Len(strPre) - 1)
         End If
 
-        objTextArray = Split(strPre, "|")
+        objTextArray = Split(strPre, vbNullChar)
 
         Return objTextArray
     End Function

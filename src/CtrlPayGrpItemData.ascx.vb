@@ -435,10 +435,10 @@ Public Class CtrlPayGrpItemData
                 ' When no "<" remains, Left receives -1 and throws. The catch stops splitting, and
                 ' the rest is kept as one segment.
                 Try
-                    vReturn &= Left(vText, vIndex) & "|"
+                    vReturn &= Left(vText, vIndex) & vbNullChar
                     vText = Right(vText, Len(vText) - vIndex)
                     vIndex = vText.IndexOf("/>") + 2
-                    vReturn &= Left(vText, vIndex) & "|"
+                    vReturn &= Left(vText, vIndex) & vbNullChar
                     vText = Right(vText, Len(vText) - vIndex)
                 Catch : Exit For
                 End Try
@@ -448,12 +448,13 @@ Public Class CtrlPayGrpItemData
         vReturnText = vReturn & vText
 
         ' A trailing separator appears when the markup ends with a tag. It is dropped so the array
-        ' has no empty last element.
-        If Right(vReturnText, 1) = "|" Then
+        ' has no empty last element. The separator is vbNullChar, which neither typed text nor the
+        ' HTML holds, so a "|" in either stays whole.
+        If Right(vReturnText, 1) = vbNullChar Then
             vReturnText = Left(vReturnText, Len(vReturnText) - 1)
         End If
 
-        vArray = Split(vReturnText, "|")
+        vArray = Split(vReturnText, vbNullChar)
 
         Return vArray
     End Function

@@ -84,15 +84,15 @@ Public Class JobTests
     <Theory, InlineData("G"), InlineData("P")>
     Public Sub EntriesSurviveAPostbackWhileAdding(ByVal strCtrl As String)
         Dim objPage As WebPage = Open().Post(Btn(strCtrl, "Add"))
-        objPage.Post(Nothing, objPage.Name(strCtrl, 1, 1), "Y", objPage.Name(strCtrl, 2, 1), "3", objPage.Name(strCtrl, 3, 1), "Y")
+        objPage.Post(Nothing, objPage.Name(strCtrl, 1, 1), "Y", objPage.Name(strCtrl, 2, 1), "3|4", objPage.Name(strCtrl, 3, 1), "Y")
         Assert.Contains("value='Y' CHECKED />", objPage.Tag(strCtrl, 1, 1))
-        Assert.Contains("value='3' />", objPage.Tag(strCtrl, 2, 1))
+        Assert.Contains("value='3|4' />", objPage.Tag(strCtrl, 2, 1))
         Assert.Contains("value='' />", objPage.Tag(strCtrl, 3, 2))
 
         objPage.Post(Nothing, objPage.Name(strCtrl, 1, 1), Nothing)
         Assert.DoesNotContain("CHECKED", objPage.Tag(strCtrl, 1, 1))
         Assert.Contains("CHECKED", objPage.Tag(strCtrl, 3, 1))
-        Assert.Contains("value='3' />", objPage.Tag(strCtrl, 2, 1))
+        Assert.Contains("value='3|4' />", objPage.Tag(strCtrl, 2, 1))
     End Sub
 
     <Theory, InlineData("G"), InlineData("P")>
@@ -195,7 +195,7 @@ Public Class JobTests
         Dim strKind As String = "T" & intAcmNo
         objSite.Query("Insert Into attKind (atkCode, atkName, atkOrderNo) Values (@p0, 'Rules', 9)", strKind)
         objSite.Query("Insert Into attMain (atmCode, atmName, atkCode, atmOrderNo) Values (@p0, 'Rule item', @p0, 1)", strKind)
-        objSite.Query("Insert Into attDetail (atdNo, atdNameHtml, atmCode, atdOrderNo) Values (@p0, 'no input <b>here</b>', @p1, 1)", intAtdNo - 1, strKind)
+        objSite.Query("Insert Into attDetail (atdNo, atdNameHtml, atmCode, atdOrderNo) Values (@p0, 'no input | <b>here</b>', @p1, 1)", intAtdNo - 1, strKind)
         objSite.Query("Insert Into attDetail (atdNo, atdNameHtml, atmCode, atdOrderNo) Values (@p0, 'a <input type=''text'' name=''##''" & _
             " value=''old'' /> b <input type=''checkbox'' name=''##'' value=''Y'' CHECKED /> c', @p1, 2)", intAtdNo, strKind)
         Try
@@ -205,7 +205,7 @@ Public Class JobTests
 
             objPage.Post(Nothing, objPage.Name(strCtrl, intAtdNo, 1), "new", objPage.Name(strCtrl, intAtdNo, 2), Nothing)
             Dim strRules As String = objPage.Section(strCtrl)
-            Assert.Contains("no input <b>here</b>", strRules)
+            Assert.Contains("no input | <b>here</b>", strRules)
             Assert.Contains("a <input type='text' name='" & objPage.Name(strCtrl, intAtdNo, 1) & "' value='new' /> b", strRules)
             Assert.DoesNotContain("old", strRules)
             Assert.DoesNotContain("CHECKED", objPage.Tag(strCtrl, intAtdNo, 2))
