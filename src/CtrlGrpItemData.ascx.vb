@@ -95,9 +95,9 @@ Public Class CtrlGrpItemData
 
     Private Sub BindGridView1()
         Dim objGrid1 As GridView, objGrid1Row As GridViewRow
-        Dim objList1 As System.Web.UI.WebControls.DataList, strList1 As String, LBdgAtkName As Label
+        Dim objList1 As System.Web.UI.WebControls.DataList, strAtkCode As String, LBdgAtkName As Label
         Dim LBdlName As Label
-        Dim objList2 As System.Web.UI.WebControls.DataList, strList2 As String
+        Dim objList2 As System.Web.UI.WebControls.DataList, strAtmCode As String
         Dim Row1Index, Row2Index As Integer
 
         objGrid1 = Me.GridView1
@@ -108,9 +108,9 @@ Public Class CtrlGrpItemData
             objGrid1Row = objGrid1.Rows(Row1Index)
             LBdgAtkName = CType(objGrid1Row.FindControl("LBdgAtkName"), Label)
             If LBdgAtkName IsNot Nothing Then
-                strList1 = LBdgAtkName.ToolTip
+                strAtkCode = LBdgAtkName.ToolTip
             Else
-                strList1 = ""
+                strAtkCode = ""
             End If
 
             objList1 = CType(objGrid1Row.FindControl("DataList1"), System.Web.UI.WebControls.DataList)
@@ -118,7 +118,7 @@ Public Class CtrlGrpItemData
                 With objList1
                     ' objList1DT.DefaultView is shared by every row, so the filter must be set and
                     ' DataBind called before the next row changes it.
-                    objList1DT.DefaultView.RowFilter = "atkCode='" & strList1 & "'"
+                    objList1DT.DefaultView.RowFilter = "atkCode='" & strAtkCode & "'"
                     objList1DT.DefaultView.Sort = "acmAtmOrderNo"
                     .DataSource = objList1DT.DefaultView
                     .DataBind()
@@ -126,9 +126,9 @@ Public Class CtrlGrpItemData
                     For Row2Index = 0 To objList1.Items.Count - 1
                         LBdlName = CType(.Items(Row2Index).FindControl("LBdlName"), Label)
                         If LBdlName IsNot Nothing Then
-                            strList2 = LBdlName.ToolTip
+                            strAtmCode = LBdlName.ToolTip
                         Else
-                            strList2 = ""
+                            strAtmCode = ""
                         End If
                         ' The item name label is hidden when a category has only one item.
                         If objList1.Items.Count <= 1 Then
@@ -141,7 +141,7 @@ Public Class CtrlGrpItemData
                         If objList2 IsNot Nothing Then
                             With objList2
                                 objList2DT.DefaultView.RowFilter = ""
-                                objList2DT.DefaultView.RowFilter = "atmCode='" & strList2 & "'"
+                                objList2DT.DefaultView.RowFilter = "atmCode='" & strAtmCode & "'"
                                 objList2DT.DefaultView.Sort = "acmAttOrderNo"
                                 .DataSource = objList2DT.DefaultView
                                 .DataBind()
@@ -566,11 +566,11 @@ Public Class CtrlGrpItemData
         Dim MyTrans As SqlTransaction
         Dim MyCmd As SqlCommand
 
-        Dim strState As String
+        Dim strAtdName As String
         Dim objGrid1 As GridView, objGrid1Row As GridViewRow
-        Dim objList1 As System.Web.UI.WebControls.DataList, strList1 As String, LBdgAtkName As Label
-        Dim objList2 As System.Web.UI.WebControls.DataList, strList2 As String, LBdlName As Label
-        Dim strList3 As String
+        Dim objList1 As System.Web.UI.WebControls.DataList, strAtkCode As String, LBdgAtkName As Label
+        Dim objList2 As System.Web.UI.WebControls.DataList, strAtkName As String, LBdlName As Label
+        Dim strAtmCode As String
         Dim Row1Index, Row2Index, Row3Index As Integer
         Dim acmNo2 As Integer
 
@@ -601,11 +601,11 @@ Public Class CtrlGrpItemData
                 objGrid1Row = objGrid1.Rows(Row1Index)
                 LBdgAtkName = CType(objGrid1Row.FindControl("LBdgAtkName"), Label)
                 If LBdgAtkName IsNot Nothing Then
-                    strList1 = LBdgAtkName.ToolTip
-                    strList2 = LBdgAtkName.Text
+                    strAtkCode = LBdgAtkName.ToolTip
+                    strAtkName = LBdgAtkName.Text
                 Else
-                    strList1 = ""
-                    strList2 = ""
+                    strAtkCode = ""
+                    strAtkName = ""
                 End If
 
                 objList1 = CType(objGrid1Row.FindControl("DataList1"), System.Web.UI.WebControls.DataList)
@@ -615,11 +615,9 @@ Public Class CtrlGrpItemData
                         For Row2Index = 0 To objList1.Items.Count - 1
                             LBdlName = CType(.Items(Row2Index).FindControl("LBdlName"), Label)
                             If LBdlName IsNot Nothing Then
-                                strList3 = LBdlName.ToolTip
-                                strState = LBdlName.Text
+                                strAtmCode = LBdlName.ToolTip
                             Else
-                                strList3 = ""
-                                strState = ""
+                                strAtmCode = ""
                             End If
 
                             objList2 = CType(.Items(Row2Index).FindControl("DataList2"), System.Web.UI.WebControls.DataList)
@@ -631,7 +629,7 @@ Public Class CtrlGrpItemData
                                         Literal1 = CType(.Items(Row3Index).FindControl("Literal1"), Literal)
                                         LBdl2Name = CType(.Items(Row3Index).FindControl("LBdl2Name"), Label)
 
-                                        strState = get_PostLiteral(get_LiteralArray(Literal1.Text))
+                                        strAtdName = get_PostLiteral(get_LiteralArray(Literal1.Text))
 
                                         ' acmNo2 numbers detail rows 1, 2, ... across the whole
                                         ' grid. For example, two categories with 3 and 2 details
@@ -640,7 +638,7 @@ Public Class CtrlGrpItemData
                                         acmNo2 += 1
                                         '呼叫資料
                                         Call ActMainAtt.InsertData(intCtrlAcmYear, intCtrlAcmNo, Val(Me.intCtrlAcmNo1 & ""), acmNo2, _
-                                        strList1, strList3, Integer.Parse(LBdl2Name.Text), strList2, strState, Nothing, Nothing, _
+                                        strAtkCode, strAtmCode, Integer.Parse(LBdl2Name.Text), strAtkName, strAtdName, Nothing, Nothing, _
                                         0, Row1Index + 1, Row2Index + 1, _
                                         MyCmd, MyConn, MyTrans)
                                     Next
