@@ -211,7 +211,6 @@ Public Class CtrlPayGrpItemData
                             objLBdlName = objDList1.Items(index1).FindControl("LBdlName")
                             If objLBdlName IsNot Nothing Then
                                 strId_atmCode = objLBdlName.ToolTip
-                                strId_atmName = objLBdlName.Text
                                 strId_atmName = Server.HtmlDecode(objLBdlName.Text)
                             Else
                                 strId_atmCode = ""
@@ -643,7 +642,7 @@ Public Class CtrlPayGrpItemData
             Dim objGRow As GridViewRow
             Dim objLBdgAtkName As Label
             Dim objDList1 As DataList
-            Dim objODList1Name As Label
+            Dim objLBdlName As Label
             Dim objDList2 As DataList
 
             ' Earlier entries for the record are deleted first, in the same transaction, so saving
@@ -671,10 +670,10 @@ Public Class CtrlPayGrpItemData
                         With objDList1
                             For index1 = 0 To objDList1.Items.Count - 1
 
-                                objODList1Name = objDList1.Items(index1).FindControl("LBdlName")
-                                If objODList1Name IsNot Nothing Then
-                                    strId_atmCode = objODList1Name.ToolTip
-                                    strId_atmName = Server.HtmlDecode(objODList1Name.Text)
+                                objLBdlName = objDList1.Items(index1).FindControl("LBdlName")
+                                If objLBdlName IsNot Nothing Then
+                                    strId_atmCode = objLBdlName.ToolTip
+                                    strId_atmName = Server.HtmlDecode(objLBdlName.Text)
                                 Else
                                     strId_atmCode = ""
                                     strId_atmName = ""
