@@ -267,7 +267,7 @@ Public Class CtrlGrpItemData
     Public Sub DataList2_ItemDataBound(ByVal sender As Object, _
                                      ByVal e As System.Web.UI.WebControls.DataListItemEventArgs)
         Dim objCheckBox As CheckBox, LBdl2Name As Label
-        Dim strNumber As String, objLiteral As Literal, intIndex As Integer, intPosition As Integer
+        Dim intNumber As Integer, objLiteral As Literal, intIndex As Integer, intPosition As Integer
         Dim strPreText As String, strPostText As String
 
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
@@ -277,13 +277,13 @@ Public Class CtrlGrpItemData
 
             ' The count is taken on HTML-encoded text with an encoded placeholder, so it still
             ' equals the number of raw name='##' occurrences.
-            strNumber = CountStrings(Server.HtmlEncode(objLiteral.Text), Server.HtmlEncode("name='##'"))
-            If strNumber > 0 Then
+            intNumber = CountStrings(Server.HtmlEncode(objLiteral.Text), Server.HtmlEncode("name='##'"))
+            If intNumber > 0 Then
                 ' Each pass replaces the first placeholder still left, giving every input a unique
                 ' name: list client ID, "_tm", detail number, "_", 1-based counter. For example,
                 ' client ID "L2", label "5", second input gives name='L2_tm5_2'. get_PostLiteral
                 ' reads Request by this name.
-                For intIndex = 1 To strNumber
+                For intIndex = 1 To intNumber
                     intPosition = objLiteral.Text.IndexOf("name='##'")
                     strPreText = Left(objLiteral.Text, intPosition)
                     strPostText = "name='" & sender.clientID & "_tm" & LBdl2Name.Text & "_" & intIndex & "'"
@@ -387,7 +387,7 @@ Public Class CtrlGrpItemData
     Public Function get_LiteralArray(ByVal objText As String) As Array
         Dim strTextList As String = ""
         Dim strText As String = objText
-        Dim strInputNumber As String
+        Dim intInputNumber As Integer
         Dim intIndex As Integer
         Dim intPosition As Integer
         Dim strPre As String = ""
@@ -397,9 +397,9 @@ Public Class CtrlGrpItemData
         ' the tag up to and including "/>". For example, "A<input type='text' />B" gives "A",
         ' "<input type='text' />", "B". The pieces are joined with vbNullChar, which neither typed
         ' text nor the HTML holds, so a "|" in either stays whole.
-        strInputNumber = CountStrings(strText, "<input ")
-        If strInputNumber > 0 Then
-            For intIndex = 1 To strInputNumber
+        intInputNumber = CountStrings(strText, "<input ")
+        If intInputNumber > 0 Then
+            For intIndex = 1 To intInputNumber
                 intPosition = -1    '最後一次索引
                 intPosition = strText.IndexOf("<")
                 Try

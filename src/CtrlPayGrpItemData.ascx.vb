@@ -308,7 +308,7 @@ Public Class CtrlPayGrpItemData
 
             ' Both sides are encoded the same way before counting, and the placeholder is read as
             ' a regular expression.
-            Dim vCnt As String = CountStrings(Server.HtmlEncode(objLiteral.Text), Server.HtmlEncode("name='##'"))
+            Dim vCnt As Integer = CountStrings(Server.HtmlEncode(objLiteral.Text), Server.HtmlEncode("name='##'"))
             If vCnt > 0 Then
                 ' Each pass replaces the first remaining name='##'. With list client ID "L", label
                 ' text "5" and two placeholders, the names become L_tm5_1 and L_tm5_2 in document
@@ -421,7 +421,7 @@ Public Class CtrlPayGrpItemData
 
         Dim vReturn As String = ""
         Dim vText As String = objText
-        Dim vCnt As String
+        Dim vCnt As Integer
         Dim vReturnText As String = ""
         Dim vArray As String()
 
