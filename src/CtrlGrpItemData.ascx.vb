@@ -556,7 +556,7 @@ Public Class CtrlGrpItemData
         Dim showMsg As String = ""
         Dim showErr As Integer = 0
 
-        If String.Concat(showMsg, "") = "" Then showMsg = "OK"
+        If showMsg & "" = "" Then showMsg = "OK"
         Return showMsg
     End Function
 
@@ -637,7 +637,7 @@ Public Class CtrlGrpItemData
                                         ' 1-based category and item positions.
                                         acmNo2 += 1
                                         '呼叫資料
-                                        Call ActMainAtt.InsertData(intCtrlAcmYear, intCtrlAcmNo, Val(Me.intCtrlAcmNo1 & ""), acmNo2, _
+                                        Call ActMainAtt.InsertData(intCtrlAcmYear, intCtrlAcmNo, Me.intCtrlAcmNo1, acmNo2, _
                                         strAtkCode, strAtmCode, Integer.Parse(LBdl2Name.Text), strAtkName, strAtdName, Nothing, Nothing, _
                                         0, Row1Index + 1, Row2Index + 1, _
                                         MyCmd, MyConn, MyTrans)
@@ -683,7 +683,7 @@ Public Class CtrlGrpItemData
 
             '呼叫 Delete
             Call ActMainAtt.DeleteData( _
-                intCtrlAcmYear, intCtrlAcmNo, Val(Me.intCtrlAcmNo1 & ""), 0, Nothing, Nothing, Nothing, parTrans)
+                intCtrlAcmYear, intCtrlAcmNo, Me.intCtrlAcmNo1, 0, Nothing, Nothing, Nothing, parTrans)
 
             If parTrans Is Nothing Then
             End If

@@ -692,7 +692,7 @@ Public Class CtrlPayGrpItemData
                                             ' 3 items get 1–5.
                                             intDl2SeqNo += 1
 
-                                            DB.AttItems.DAT.ActPayAtt.InsertData(intCtrlAcmYear, intCtrlAcmNo, intCtrlAcpPayYear, intCtrlAcpPayNo, intCtrlAcpPayNo1, strId_atkCode, intDl2SeqNo, strId_atmCode, objLBdl2Name.Text, strId_atkName, strId_atmName, strDl2NameHtml, Val(intCtrlAcmNo1 & ""), , , 0, vCom, vConn, vTrans)
+                                            DB.AttItems.DAT.ActPayAtt.InsertData(intCtrlAcmYear, intCtrlAcmNo, intCtrlAcpPayYear, intCtrlAcpPayNo, intCtrlAcpPayNo1, strId_atkCode, intDl2SeqNo, strId_atmCode, objLBdl2Name.Text, strId_atkName, strId_atmName, strDl2NameHtml, intCtrlAcmNo1, , , 0, vCom, vConn, vTrans)
                                         Next
                                     End With
                                 End If
