@@ -415,7 +415,7 @@ Public Class CtrlPayGrpItemData
     End Function
 
     ''' <summary>
-    ''' 將以放入DB的資料自spion，以array呈現
+    ''' 將以放入DB的資料自Split，以array呈現
     ''' </summary>
     Public Function get_LiteralArray(ByVal objText As String) As Array
 
